@@ -41,6 +41,12 @@ Public Class RadComboBox
     Protected Overrides Sub OnSelectedIndexChanged(ByVal e As EventArgs)
         RaiseEvent SelectedIndexChanged(Me, New RadComboBoxSelectedIndexChangedEventArgs)
     End Sub
+
+    ' Mono's list controls mark a disabled one with a CSS class only
+    Protected Overrides Sub AddAttributesToRender(ByVal writer As HtmlTextWriter)
+        If Not IsEnabled Then writer.AddAttribute(HtmlTextWriterAttribute.Disabled, "disabled")
+        MyBase.AddAttributesToRender(writer)
+    End Sub
 End Class
 
 Public Class RadMenuEventArgs
