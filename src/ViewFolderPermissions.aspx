@@ -43,7 +43,7 @@
                     <Columns>
                         <telerik:GridTemplateColumn HeaderText="Actions">
                             <ItemTemplate>
-                                <telerik:RadMenu ID="RadMenu1" runat="server" OnItemClick="RadMenu1_ItemClick">
+                                <telerik:RadMenu ID="RadMenu1" runat="server" CssClass="rmMenu" OnItemClick="RadMenu1_ItemClick">
                                     <telerik:RadMenuItem runat="server" Text="Change Access to 'View'" />
                                     <telerik:RadMenuItem runat="server" Text="Change Access to 'Modify'" />
                                     <telerik:RadMenuItem runat="server" Text="Change Access to 'Admin'" />
