@@ -28,5 +28,6 @@ CONF
 cd "$DATA"
 rm -f nginx/fastcgi.sock
 fastcgi-mono-server4 /applications=/:"$SITE"/ /socket=unix:"$DATA/nginx/fastcgi.sock" &
+trap 'kill $! 2>/dev/null' EXIT
 echo "Sign in: http://127.0.0.1:$PORT/signin.axd?UserID=...&PasswordListID=... (see the README)"
-exec nginx -c "$DATA/nginx/nginx.conf"
+nginx -c "$DATA/nginx/nginx.conf"
