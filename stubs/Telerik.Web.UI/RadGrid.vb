@@ -223,7 +223,7 @@ Public Class RadGrid
         Next
 
         If AllowPaging AndAlso View.Count > PageSize Then
-            Dim Pager As New TableCell With {.ColumnSpan = MasterTableView.Columns.Count + 1, .CssClass = "rgPager"}
+            Dim Pager As New TableCell With {.ColumnSpan = MasterTableView.Columns.Count + 1}
             For p As Integer = 0 To (View.Count - 1) \ PageSize
                 Pager.Text &= If(p = CurrentPageIndex, " " & (p + 1), String.Format(" <a href=""{0}"">{1}</a>", Page.ClientScript.GetPostBackClientHyperlink(Me, "Page$" & p), p + 1))
             Next
@@ -260,7 +260,7 @@ Public Class RadGrid
 
     ' Each bound column's filter box: its value and the chosen function come back with every postback of the form.
     Private Function FilterRow() As TableRow
-        Dim Filters As New TableRow With {.CssClass = "rgFilterRow"}
+        Dim Filters As New TableRow
         If MasterTableView.NestedViewTemplate IsNot Nothing Then Filters.Cells.Add(New TableCell)
         For i As Integer = 0 To MasterTableView.Columns.Count - 1
             Dim Cell As New TableCell
