@@ -100,7 +100,8 @@ Partial Public Class passwords_shared_viewfolderpermissions
         rPerms.Dispose()
 
         If AllowedTo = "" Then
-            Response.Redirect("/error/insufficientpermissions.aspx", False)
+            Session.Remove("PasswordListID")
+            Response.Redirect("/error/insufficientpermissions.aspx")
         End If
 
     End Sub
@@ -188,6 +189,11 @@ Partial Public Class passwords_shared_viewfolderpermissions
         Dim NewPermission As String = ""
         Dim script As String, url As String
         Dim script2 As String, url2 As String
+
+        ' changing and removing access takes Administrator rights, as the menu shows
+        If e.Item.Text <> "View Local Security Group Membership" And e.Item.Text <> "View Active Directory Security Group Membership" And Session("FolderPermissions") <> "A" And Session("NavigatedFromAdministration") <> "True" Then
+            Exit Sub
+        End If
 
         Select Case e.Item.Text
             Case "Change Access to 'View'"

@@ -49,7 +49,13 @@ Public Class ViewFolderPermissionsTests
     <Fact>
     Public Sub WhoCannotOpenThePageIsSentAway()
         Assert.Equal("/signin.axd", New Browser(Site, "/ViewFolderPermissions.aspx").Address)
-        Assert.Equal("/error/insufficientpermissions.aspx", SignIn("UserID=dan&PasswordListID=10&FolderPermissions=V").Address)
+        Dim Page As Browser = SignIn("UserID=dan&PasswordListID=10&FolderPermissions=V")
+        Assert.Equal("/error/insufficientpermissions.aspx", Page.Address)
+        Page.PostBack("RadAjaxManager1", "Rebind")
+        Assert.Empty(Page.Rows)
+        Dim Client As New Net.Http.HttpClient(New Net.Http.HttpClientHandler With {.AllowAutoRedirect = False}) With {.BaseAddress = New Uri(Site.Address)}
+        Client.GetAsync("/signin.axd?UserID=dan&PasswordListID=10&FolderPermissions=V").Wait()
+        Assert.DoesNotContain("Ben Viewer", Client.GetAsync("/ViewFolderPermissions.aspx").Result.Content.ReadAsStringAsync().Result)
         Assert.Equal("/error/recordnotfound.aspx", SignIn("UserID=ann&PasswordListID=99&NavigatedFromAdministration=True").Address)
     End Sub
 
@@ -90,7 +96,12 @@ Public Class ViewFolderPermissionsTests
 
     <Fact>
     Public Sub Job3_AnAdminChangesAUsersAndAGroupsAccess()
-        Dim Page As Browser = SignIn("UserID=ann&PasswordListID=20&FolderPermissions=A")
+        ' a viewer posts back the disabled "Change Access to 'Modify'" of Ben's menu
+        Dim Page As Browser = SignIn("UserID=cat&PasswordListID=20&FolderPermissions=V")
+        Page.PostBack("RadGrid1$i1$RadMenu1", "3")
+        Assert.Equal({"Ann Admin: Admin", "Ben Viewer: View", "Helpdesk: View"}, Page.Rows)
+
+        Page = SignIn("UserID=ann&PasswordListID=20&FolderPermissions=A")
         Page.Click("Ben Viewer", "Change Access to 'Modify'")
         Page.Click("Helpdesk", "Change Access to 'Admin'")
         Assert.Equal({"Ann Admin: Admin", "Ben Viewer: Modify", "Helpdesk: Admin"}, Page.Rows)
