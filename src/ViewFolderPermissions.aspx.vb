@@ -86,7 +86,7 @@ Partial Public Class passwords_shared_viewfolderpermissions
             rPerms = PasswordList.CheckPasswordListFolderPermission(CStr(Session("PasswordListID")))
 
             If rPerms.Rows.Count = 0 Then
-                HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString
+                HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodInfo.GetCurrentMethod.Name
 
                 Response.Redirect("/error/insufficientpermissions.aspx", False)
             Else
@@ -138,7 +138,7 @@ Partial Public Class passwords_shared_viewfolderpermissions
 
 
         If PasswordListPermissions.Rows.Count = 0 Then
-            HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodInfo.GetCurrentMethod.Name.ToString
+            HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodInfo.GetCurrentMethod.Name
 
             Response.Redirect("/error/recordnotfound.aspx", False)
         Else
@@ -206,14 +206,14 @@ Partial Public Class passwords_shared_viewfolderpermissions
                 Session("SecurityGroupID") = ctxMenuOption(1)
                 url = "/passwords/shared/viewsecuritygroupmembership.aspx?SecurityGroupID=" & ctxMenuOption(1) & "&SecurityGroupName=" & Server.UrlEncode(ctxMenuOption(4)) & "&MemberType=" & ctxMenuOption(3)
                 script = "top.openMyRadWindow('" & url & "', 450, 550);"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", script.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", script, True)
 
                 RadGrid1.Rebind()
             Case "View Active Directory Security Group Membership"
                 Session("SecurityGroupID") = ctxMenuOption(1)
                 url2 = "/passwords/shared/viewsecuritygroupmembership.aspx?SecurityGroupID=" & ctxMenuOption(1) & "&SecurityGroupName=" & Server.UrlEncode(ctxMenuOption(4)) & "&MemberType=" & ctxMenuOption(3)
                 script2 = "top.openMyRadWindow('" & url2 & "', 450, 550);"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", script2.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "OpenWindow", script2, True)
 
                 RadGrid1.Rebind()
             Case "Remove Access"
@@ -563,7 +563,7 @@ Partial Public Class passwords_shared_viewfolderpermissions
         GridActionsComboBox.SelectedValue = "Grid Layout Actions..."
 
         script = "displayPopupMessage('Grid Settings Successfully Saved.');"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", script.ToString(), True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", script, True)
 
     End Sub
 
@@ -617,7 +617,7 @@ Partial Public Class passwords_shared_viewfolderpermissions
 
             If lbl.Text = "" Then
                 Dim parentItem As GridDataItem = nestedViewItem.ParentItem
-                Dim cell As TableCell = CType(parentItem("ExpandColumn"), TableCell)
+                Dim cell As TableCell = parentItem("ExpandColumn")
                 cell.Controls.Clear()
             End If
         Next
