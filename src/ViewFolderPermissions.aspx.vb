@@ -184,8 +184,8 @@ Partial Public Class passwords_shared_viewfolderpermissions
 
     Protected Sub RadMenu1_ItemClick(sender As Object, e As RadMenuEventArgs)
 
-        Dim Criteria As String = e.Item.Value.ToString
-        Dim ctxMenuOption() = Criteria.Split(ChrW(191))
+        Dim KeyValues As String = e.Item.Value
+        Dim ctxMenuOption() = KeyValues.Split(ChrW(191))
         Dim NewPermission As String = ""
         Dim script As String, url As String
         Dim script2 As String, url2 As String
