@@ -76,7 +76,6 @@ Partial Public Class passwords_shared_viewfolderpermissions
 
     Sub CheckFolderPermissions()
 
-        Dim UserPermissions As String = ""
         Dim AllowedTo As String = ""
         Dim rPerms As DataTable = New DataTable
 
@@ -128,7 +127,7 @@ Partial Public Class passwords_shared_viewfolderpermissions
 
     Sub QueryFolderSettings()
 
-        Dim UserPermissions As String = "", PasswordListPermissions As DataTable = New DataTable
+        Dim PasswordListPermissions As DataTable = New DataTable
 
         If Session("NavigatedFromAdministration") = "True" Then
             PasswordListPermissions = PasswordList.QueryPasswordFolders_Admin(New String() {CStr(Session("PasswordListID"))})
@@ -371,12 +370,10 @@ Partial Public Class passwords_shared_viewfolderpermissions
         If TypeOf e.Item Is GridDataItem Then
             Dim menu As RadMenu = CType(e.Item.FindControl("RadMenu1"), RadMenu)
             Dim PwListAclID As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("PasswordListACLID").ToString
-            Dim PwListID As Integer
             Dim PermType As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("Permissions").ToString
             Dim SecurityGroupID As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SecurityGroupID").ToString
             Dim IsAdGroup As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADSecurityGroup").ToString
             Dim UserID As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("UserID").ToString
-            PwListID = CInt(Session("PasswordListID"))
             Dim SecurityGroupName As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("UserSecurityGroup").ToString
             Dim MemberType As String = ""
             Dim SiteID As String = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SiteID").ToString
