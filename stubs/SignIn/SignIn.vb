@@ -11,6 +11,7 @@ Public Class SignIn
 
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         context.Session("UserCultureInfo") = ""
+        context.Session("ScreenResolution") = ""
         context.Session("CultureInfo") = If(context.Request.UserLanguages Is Nothing, "en-US", context.Request.UserLanguages(0).Split(";"c)(0))
         For Each Key As String In context.Request.QueryString
             context.Session(Key) = context.Request.QueryString(Key)
